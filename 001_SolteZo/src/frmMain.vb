@@ -198,7 +198,7 @@ Public Class FrmMain
                 CMD_SetListenerIPAddress()
             Case "MNUNETWORKSETLISTENERPORTNUMBER"
                 CMD_SetListenerPortNumber()
-            Case "MNUVIEWNCPLOT"
+            Case "MNUVIEWEVNOLIO"
                 If viewKey04 Then viewKey04 = False Else viewKey04 = True
                 SaveSetting(MyAppName & ".v3", "General", "View Keys 04", CLng(viewKey04))
                 mnuViewEvnoLio.Checked = viewKey04
@@ -221,7 +221,7 @@ Public Class FrmMain
             Case "MNUVIEWREFRESH"
                 Call CMD_Get_License_File()
             Case "MNUHELPFILE"
-                Dim strItem As String = AppPath & "\Manuals\SolteZo Help.chm"
+                Dim strItem As String = IO.Path.Combine(AppPath, "Manuals", "SolteZo Help.chm")
                 If Not File.Exists(strItem) Then MyMsgBox("Could not find the help file!" & vbCrLf & vbCrLf &
                     "Please check that this application is installed correctly," & vbCrLf &
                     "and reinstall it if neccessary.", MsgBoxStyle.Exclamation, MyAppName, FormStartPosition.CenterScreen, 60000)
@@ -262,7 +262,7 @@ Public Class FrmMain
                 stMsg.Text = "Select the IP address of the license manager TCP listener"
             Case "MNUNETWORKSETLISTENERPORTNUMBER"
                 stMsg.Text = "Select the port number of the license manager TCP listener"
-            Case "MNUVIEWNCPLOT"
+            Case "MNUVIEWEVNOLIO"
                 stMsg.Text = "Enable displaying EvnoLio licenses"
             Case "MNUVIEWSTICKFONT"
                 stMsg.Text = "Enable displaying StickFont licenses"

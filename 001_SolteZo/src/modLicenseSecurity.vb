@@ -41,7 +41,7 @@ Module modLicenseSecurity
         Dim DiskList() As String = System.Environment.GetLogicalDrives
         Dim flag As Boolean = False
         For Each sDrive As String In DiskList
-            Dim DriveInfo As String = "Win32_LogicalDisk='" & sDrive.Substring(0, 2) & "'"
+            Dim DriveInfo As String = "Win32_LogicalDisk='" & Strings.Left(sDrive, 2) & "'"
             Dim DSObject As ManagementObject = New ManagementObject(DriveInfo)
             For Each p As PropertyData In DSObject.Properties
                 If IsNothing(p.Value) Then Continue For

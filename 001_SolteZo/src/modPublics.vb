@@ -6,6 +6,7 @@ Module modPublics
 	' *** version number is in app properties...
 
 	Public Const AppT = "SolteZo"
+	Public Const MyAppName = AppT
 	''' <summary>
 	''' Application name for GetSetting and SaveSetting. Every stored setting below is read under
 	''' this name, so changing it means earlier saved values are no longer found and the defaults
@@ -21,15 +22,15 @@ Module modPublics
 
     Public AppPath As String = Application.StartupPath
     Public strInstallPath As String = "C:\SolteZo"
-    Public strServicePath As String = strInstallPath & "\Service"
-    Public strLoggingPath As String = strInstallPath & "\Logs"
+    Public strServicePath As String = IO.Path.Combine(strInstallPath, "Service")
+    Public strLoggingPath As String = IO.Path.Combine(strInstallPath, "Logs")
     Public strDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
 
     ' files used to communicate between UI <-> Service
-    Public logFilePath As String = strLoggingPath & "\soltezo_ui_log.txt"
-    Public UICMDFile As String = strServicePath & "\ui.cmd"
-    Public UIReplyFile As String = strServicePath & "\ui.reply"
-    Public UIUpdateFile As String = strServicePath & "\ui.update"
+    Public logFilePath As String = IO.Path.Combine(strLoggingPath, "soltezo_ui_log.txt")
+    Public UICMDFile As String = IO.Path.Combine(strServicePath, "ui.cmd")
+    Public UIReplyFile As String = IO.Path.Combine(strServicePath, "ui.reply")
+    Public UIUpdateFile As String = IO.Path.Combine(strServicePath, "ui.update")
     Public MaxLogFileSize As Int32 = 10240000
 
     Public ReadOnly ICOInfo As Image = My.Resources.info.ToBitmap

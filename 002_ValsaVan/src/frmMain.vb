@@ -70,7 +70,7 @@ Public Class FrmMain
             ' Setup a listener to handle UDP commands (ip port, message port)
             mySocketUDP = New ucSocketControl()
             mySocketUDP.Protocol = ucSocketControl.ProtocolEnum.UDP
-            mySocketUDP.Listen("255.255.255.255", ListenerPortNumber + 2, ListenerPortNumber + 1)
+            mySocketUDP.Listen(BroadcastIPAddress, ListenerPortNumber + 2, ListenerPortNumber + 1)
 
         Catch ex As Exception
             Dim strEx As String = ex.ToString()
@@ -1589,7 +1589,7 @@ ErrorHandler:
             ' Setup a listener to handle UDP commands (ip port, message port)
             mySocketUDP = New ucSocketControl()
             mySocketUDP.Protocol = ucSocketControl.ProtocolEnum.UDP
-            mySocketUDP.Listen("255.255.255.255", ListenerPortNumber + 2, ListenerPortNumber + 1)
+            mySocketUDP.Listen(BroadcastIPAddress, ListenerPortNumber + 2, ListenerPortNumber + 1)
         Catch ex As Exception
             ' No exceptions to report here
         End Try

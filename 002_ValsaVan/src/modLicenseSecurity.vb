@@ -27,7 +27,7 @@ Module modLicenseSecurity
         strDrives = System.Environment.GetLogicalDrives()
 
         For Each strDrive As String In strDrives
-            Dim sObj As String = "Win32_LogicalDisk='" & strDrive.Substring(0, 2) & "'"
+            Dim sObj As String = "Win32_LogicalDisk='" & Strings.Left(strDrive, 2) & "'"
 
             '    get a reference to the current drive
             Dim oObj As New System.Management.ManagementObject(sObj)

@@ -49,10 +49,10 @@ Module modPublics
     ''' Built once from strInstallPath when the module initialises; changing strInstallPath later
     ''' leaves these paths unchanged.
     ''' </summary>
-    Public strServicePath As String = strInstallPath & "\Service"
-    Public strLoggingPath As String = strInstallPath & "\Logs"
-    Public licenseFilePath As String = strServicePath & "\evnolio_license.key"
-    Public logFilePath As String = strLoggingPath & "\valsavan_log.txt"
+    Public strServicePath As String = IO.Path.Combine(strInstallPath, "Service")
+    Public strLoggingPath As String = IO.Path.Combine(strInstallPath, "Logs")
+    Public licenseFilePath As String = IO.Path.Combine(strServicePath, "evnolio_license.key")
+    Public logFilePath As String = IO.Path.Combine(strLoggingPath, "valsavan_log.txt")
 
     ''' <summary>
     ''' Polled by the adapter monitoring thread, which exits within about 100 ms of it being set.
@@ -61,9 +61,9 @@ Module modPublics
 
     Public AutoSaveInterval As Integer = 900
 
-    Public UICMDFile As String = strServicePath & "\ui.cmd"
-    Public UIReplyFile As String = strServicePath & "\ui.reply"
-    Public UIUpdateFile As String = strServicePath & "\ui.update"
+    Public UICMDFile As String = IO.Path.Combine(strServicePath, "ui.cmd")
+    Public UIReplyFile As String = IO.Path.Combine(strServicePath, "ui.reply")
+    Public UIUpdateFile As String = IO.Path.Combine(strServicePath, "ui.update")
 
     Public UIFileWatcher As New System.IO.FileSystemWatcher
     Public UIConnected As Boolean = False
@@ -147,6 +147,13 @@ Module modPublics
             If IsNothing(Value) Then Value = ""
             SaveSetting(AppT, "General", "Listener TCP IP Address", Value)
         End Set
+    End Property
+
+    Public ReadOnly Property BroadcastIPAddress() As String
+        Get
+            ' Where UDP replies go, on port + 1.
+            Return GetSetting(AppT, "General", "Broadcast IP Address", "255.255.255.255")
+        End Get
     End Property
 
     Public Property ListenerPortNumber() As Integer
