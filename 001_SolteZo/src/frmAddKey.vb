@@ -12,6 +12,6 @@ Public Class frmAddKey
         FrmMain.CMD_Get_License_File()
     End Sub
     Private Sub BtnClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click
-        Hide()
+        Close()
     End Sub
 End Class

@@ -29,7 +29,7 @@ Public Class frmInputBox
         If blnOK And sw.ElapsedMilliseconds < Timeout Then Response = txtInput.Text
 
         SaveFormPosition(Me)
-        Hide()
+        BeginInvoke(New MethodInvoker(AddressOf Close))
     End Sub
     Private Sub BtnOk_Click(sender As Object, e As EventArgs) Handles btnOk.Click
         blnOK = True

@@ -117,7 +117,7 @@ Public Class frmMsgBox
         End If
 
         SaveFormPosition(Me)
-        Hide()
+        BeginInvoke(New MethodInvoker(AddressOf Close))
     End Sub
     Private Sub BtnOk_Click(sender As Object, e As EventArgs) Handles btnOk.Click
         blnOK = True

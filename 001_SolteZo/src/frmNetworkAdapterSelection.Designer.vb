@@ -34,7 +34,7 @@ Partial Class frmNetworkAdapterSelection
         Me.lblPrompt.Name = "lblPrompt"
         Me.lblPrompt.Size = New System.Drawing.Size(476, 20)
         Me.lblPrompt.TabIndex = 3
-        Me.lblPrompt.Text = "Select the network adapter for the license manager TCP listener:"
+        Me.lblPrompt.Text = "Select the adapter of the TCP listener:"
         '
         'lbAdapters
         '

@@ -17,9 +17,9 @@ Public Class frmNetworkAdapterSelection
             strSelectedAdapter = myNetworkAdapters(lbAdapters.SelectedIndex + 1).Description
             strSelectedIPAddress = myNetworkAdapters(lbAdapters.SelectedIndex + 1).IPAddress
         End If
-        Hide()
+        Close()
     End Sub
     Private Sub BtnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
-        Hide()
+        Close()
     End Sub
 End Class
