@@ -329,6 +329,8 @@ Module modMain
                     ReDim Preserve oArr(oArr.Length)
                     oArr(UBound(oArr)) = iStr
                     iStr = ""
+                Else
+                    iStr &= iChar
                 End If
             Else
                 iStr &= iChar
