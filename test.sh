@@ -5,7 +5,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Tests/Tests.vbproj -nologo -v q
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-run=(mono "$runner" Tests/bin/Debug/net48/Tests.dll -noshadow)
+run=(mono "$runner" Tests/bin/Debug/net48/Tests.dll -noshadow "$@")
 [ -n "${DISPLAY:-}" ] || run=(xvfb-run -a -s "-screen 0 1280x1024x24" "${run[@]}")
 out=$(mktemp)
 set +e

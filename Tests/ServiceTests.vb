@@ -107,6 +107,8 @@ Public Class ServiceTests
         Dim lo As Integer = VV.IsSavedDescription("lo")
         Assert.True(lo > 0)
         Assert.Equal(lo, VV.IsSavedIPAddress("127.0.0.1"))
+        Dim last As VV.NetworkAdapterInfoStruct = VV.myNetworkAdapters(VV.myNetworkAdapterCount)
+        Assert.True(VV.IsSavedDescription(last.Description) > 0)
         Assert.Equal(0, VV.IsSavedDescription("no such adapter"))
         Assert.Equal(0, VV.IsSavedIPAddress("10.99.99.99"))
     End Sub
