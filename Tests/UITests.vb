@@ -28,6 +28,16 @@ Public Class UITests
             Assert.Equal(0, f.lvKeys.Items.Count)
             Assert.StartsWith("0 Licenses,  0 In Use,  0 Checked Out,  0 Locked,  0 Available,  0 Hidden", f.stStatus.Text)
             Assert.Equal("127.0.0.1 : " & Service.Port, f.stListener.Text)
+            ' A status update as the service writes it to ui.update reaches the key table.
+            Dim seed As String = SZ.GetVolumeSN()
+            Dim update As String = Service.Private_(f, "EncryptLicense", "0401-0300-0000ABCD-12" & vbTab & "IN_USE" & vbTab & "HOST:1.2.3.4" & vbTab & Now & vbTab, "", seed)
+            ReDim SZ.pKeys(1)
+            SZ.pKeys(1).KeySerial = "0401-0300-0000ABCD-12"
+            SZ.pKeys(1).Status = SZ.StatusEnum.AVAILABLE
+            Service.Private_(f, "LicenseStatusUpdate", "UPDATE_STATUS: " & seed & " " & update.ToUpper)
+            Assert.Equal(SZ.StatusEnum.IN_USE, SZ.pKeys(1).Status)
+            Assert.Equal("1.2.3.4", SZ.pKeys(1).ClientIP)
+            ReDim SZ.pKeys(0)
         End Using
         Dim empty As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"), "C:\SolteZo", "Service")).Parent.Parent.FullName
         Directory.SetCurrentDirectory(empty)
@@ -46,8 +56,32 @@ Public Class UITests
             Dim seed As String = SZ.GetVolumeSN()
             Dim line As String = Service.Private_(f, "EncryptLicense", "ABCD-EFGH-JKLMTest User::AVAILABLE::::" & Now, "", seed)
             Assert.Equal(2, f.CMD_Add_License(line, seed))
+            ' File > Import with a short line: each line is counted and the updates go on.
+            Dim importFile As String = Path.Combine(Folder, "import.txt")
+            File.WriteAllText(importFile, "abc" & vbCrLf & "ABCDEFGHJKLM Test User;comment" & vbCrLf)
+            Dim t As New Timer With {.Interval = 500}
+            AddHandler t.Tick, Sub()
+                                   ' Mono's open dialog, answered as a user would: file name, then Open.
+                                   t.Stop()
+                                   Dim dlg As FileDialog = Hidden(Application.OpenForms(Application.OpenForms.Count - 1), "owner")
+                                   DirectCast(Hidden(dlg, "fileNameComboBox"), ComboBox).Text = importFile
+                                   GetType(FileDialog).GetMethod("OnClickOpenSaveButton", Flags).Invoke(dlg, {Nothing, EventArgs.Empty})
+                               End Sub
+            t.Start()
+            Quietly(Sub() Service.Private_(f, "ImportLicenseFile"))
+            Dim log As String = UILog().Substring(UILog().LastIndexOf("Importing from:"))
+            Assert.Contains("2 Invalid Licenses Rejected", log)
+            Assert.False(CBool(Hidden(f, "UpdateInhibit")))
         End Using
     End Sub
+
+    Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
+    ''' <summary>Reads a private field, declared on the object's type or on FileDialog.</summary>
+    Private Shared Function Hidden(target As Object, name As String) As Object
+        Dim t As Type = If(TypeOf target Is FileDialog, GetType(FileDialog), target.GetType())
+        Return t.GetField(name, Flags).GetValue(target)
+    End Function
 
     <Fact> Public Sub S3_ExportSaysNothingToExportAndItsLinesReadBack()
         Using f As New SZ.FrmMain
@@ -69,6 +103,13 @@ Public Class UITests
         End Try
         Service.WaitForLog(Folder, "The UI is disconnecting...")
         Assert.Equal("211", GetSetting("SolteZo.v3", "General", "Column 1", ""))
+        Using a As New Form, b As New Form
+            a.SetBounds(100, 100, 300, 200)
+            b.SetBounds(100, 100, 300, 200)
+            Assert.True(SZ.FormOverlaps(a, b))
+            b.SetBounds(400, 100, 300, 200)
+            Assert.False(SZ.FormOverlaps(a, b))
+        End Using
     End Sub
 
     <Fact> Public Sub S5_AddLicenseRefusesEmptyFieldsAndKeysThatFailTheCheck()
@@ -147,10 +188,13 @@ Public Class UITests
         keys(1).KeyName = "b" : keys(1).Status = SZ.StatusEnum.IN_USE
         keys(2).KeyName = "C" : keys(2).Status = SZ.StatusEnum.LOCKED
         keys(3).KeyName = "a" : keys(3).Status = SZ.StatusEnum.AVAILABLE
-        Assert.Equal({"C", "b", "a"}, SZ.SortKeyTable(keys, 0, True).Skip(1).Select(Function(k) k.KeyName))
-        Assert.Equal({"a", "b", "C"}, SZ.SortKeyTable(keys, 0, False).Skip(1).Select(Function(k) k.KeyName))
-        Assert.Equal({"b", "a", "C"}, SZ.SortKeyTable(keys, 3, True).Skip(1).Select(Function(k) k.KeyName))
+        Assert.Equal({"a", "b", "C"}, SZ.SortKeyTable(keys, 0, True).Skip(1).Select(Function(k) k.KeyName))
+        Assert.Equal({"C", "b", "a"}, SZ.SortKeyTable(keys, 0, False).Skip(1).Select(Function(k) k.KeyName))
+        Assert.Equal({"C", "a", "b"}, SZ.SortKeyTable(keys, 3, True).Skip(1).Select(Function(k) k.KeyName))
         Assert.Equal({"b", "C", "a"}, SZ.SortKeyTable(keys, 5, True).Skip(1).Select(Function(k) k.KeyName))
+        Dim names() As String = {"", "b", "a", "b"}
+        Assert.True(Threading.Tasks.Task.Run(Sub() SZ.SortStringArray(names, False)).Wait(5000))
+        Assert.Equal({"", "b", "b", "a"}, names)
     End Sub
 
     <Fact> Public Sub S13_AboutShowsTheVersion()
@@ -186,9 +230,11 @@ Public Class UITests
         For i As Integer = 1 To 12
             Dim p As String = Path.Combine(dir, "soltezo_ui_log_" & i & ".txt")
             File.WriteAllText(p, "")
-            File.SetLastWriteTime(p, Now.AddDays(i - 20))
+            File.SetLastWriteTime(p, Now.AddDays(i - 1.5))
         Next
-        Assert.Equal(2, SZ.CleanupFolder(dir, "soltezo_ui_log*.txt", 10))
+        Dim cleanup = Threading.Tasks.Task.Run(Function() SZ.CleanupFolder(dir, "soltezo_ui_log*.txt", 10))
+        Assert.True(cleanup.Wait(10000))
+        Assert.Equal(2, cleanup.Result)
         Assert.False(File.Exists(Path.Combine(dir, "soltezo_ui_log_2.txt")))
         Assert.True(File.Exists(Path.Combine(dir, "soltezo_ui_log_3.txt")))
     End Sub
@@ -226,5 +272,7 @@ Public Class UITests
         File.WriteAllText(Path.Combine(dir, "log.txt"), "")
         File.WriteAllText(Path.Combine(dir, "log_001.txt"), "")
         Assert.Equal(Path.Combine(dir, "log_002.txt"), SZ.GetUniqueFileName(Path.Combine(dir, "log.txt")))
+        File.WriteAllText(Path.Combine(dir, "log"), "")
+        Assert.Equal(Path.Combine(dir, "log_001"), SZ.GetUniqueFileName(Path.Combine(dir, "log")))
     End Sub
 End Class

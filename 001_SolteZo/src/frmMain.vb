@@ -9,7 +9,7 @@ Public Class FrmMain
 
     Dim UpdateInhibit As Boolean
     Dim viewKey04 As Boolean, viewKey05 As Boolean, viewKey06 As Boolean, viewKey07 As Boolean
-    Dim SortColumnIndex As Integer = 0, SortColumnOrder(5) As Boolean
+    Dim SortColumnIndex As Integer = 0, SortColumnOrder() As Boolean = {True, False, False, False, False, False}
     Dim TMRLastFolderCleanup As Date
 
     Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -225,7 +225,7 @@ Public Class FrmMain
                 If Not File.Exists(strItem) Then MyMsgBox("Could not find the help file!" & vbCrLf & vbCrLf &
                     "Please check that this application is installed correctly," & vbCrLf &
                     "and reinstall it if neccessary.", MsgBoxStyle.Exclamation, MyAppName, FormStartPosition.CenterScreen, 60000)
-                Call ShellFile(strItem)
+                If File.Exists(strItem) Then Call ShellFile(strItem)
             Case "MNUHELPABOUT"
                 frmSplash.ShowDialog()
 
@@ -415,7 +415,7 @@ errHandler:
                 stmp = ""
                 result = GetVolumeSN()
                 importSerial = Strings.Left(importSerial, 4) & "-" & Mid(importSerial, 5, 4) & "-" & Strings.Right(importSerial, 4)
-                If itemArray.Length > 6 Then
+                If itemArray.Length > 7 Then
                     stmp = importSerial & importKey & "::"
                     stmp = stmp & itemArray(5) & "::"
                     stmp = stmp & itemArray(6) & "::"
@@ -434,7 +434,7 @@ errHandler:
                 If eol > 0 Then
                     aLine = aLine.Substring(0, eol - 1)
                 End If
-                importSerial = aLine.Substring(0, 12)
+                importSerial = Strings.Left(aLine, 12)
                 importKey = Trim(Mid(aLine, 13))
                 Select Case AddLicense(importKey, importSerial)
 
@@ -465,6 +465,7 @@ errHandler:
 errHandler:
         strMsg = "Error in frmMain::ImportLicenseFile!  " & Err.Number & ", " & Err.Description
         AddToLog(strMsg)
+        UpdateInhibit = False
 
     End Sub
 
@@ -517,6 +518,8 @@ errHandler:
 
                 End Select
                 sBar.Refresh()
+                licenseName = ""
+                licenseKey = ""
             End If
         Next
         Call CMD_Get_License_File()
@@ -540,6 +543,7 @@ errHandler:
 errHandler:
         strMsg = "Error in frmMain::AddLicenseFromClipboard!  " & Err.Number & ", " & Err.Description
         AddToLog(strMsg)
+        UpdateInhibit = False
     End Sub
 
     Private Sub RemoveSelectedLicenses()
@@ -865,7 +869,7 @@ errHandler:
             If pKeys(i).KeySerial.ToUpper = strKey.ToUpper Then
                 With pKeys(i)
                     .KeySerial = strKey
-                    .Status = CInt(strStatus)
+                    .Status = [Enum].Parse(GetType(StatusEnum), MyValues(1))
                     If IsValidDate(strStatusDate) Then
                         .StatusDate = strStatusDate
                     Else

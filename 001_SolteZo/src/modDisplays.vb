@@ -130,8 +130,8 @@ Module modDisplays
             Else
                 Return True
             End If
-        ElseIf m_top > p_top And m_top < p_bottom Then
-            If m_left > p_left And m_left < p_right Then Return True
+        ElseIf m_top >= p_top And m_top < p_bottom Then
+            If m_left >= p_left And m_left < p_right Then Return True
             If m_left < p_left And m_right > p_left Then Return True
             If m_left < p_right And m_right > p_right Then Return True
         End If

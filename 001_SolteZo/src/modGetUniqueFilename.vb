@@ -15,22 +15,23 @@ Error1:
     Private Function IncrementFileName(ByVal fPath As String) As String
         Dim pName As String = GetFilePath(fPath)
         Dim fName As String = GetFileName(fPath)
-        Dim fExt As String = GetFileExtension(fPath)
+        Dim fExt As String = GetFileExtension(fName)
         Dim fName2 As String = ""
         Dim lc As Integer       ' LAST COUNT
 
         Dim fLoc As Integer = InStrRev(fName, "_")
         If pName <> "" Then fName2 = pName & "\"
+        If fExt <> "" Then fExt = "." & fExt
         If fLoc > 0 Then
             Dim fLoc2 As Integer = fLoc
             lc = CInt(GetValue(fName, fLoc))
-            If lc = 0 Then
-                fName2 &= Left(fName, Len(fName) - (Len(fExt) + 1)) & "_001." & fExt
+            If lc = 0 Or fLoc <= Len(fName) - Len(fExt) Then
+                fName2 &= Left(fName, Len(fName) - Len(fExt)) & "_001" & fExt
             Else
-                fName2 &= Left(fName, fLoc2) & Format(lc + 1, "000") & "." & fExt
+                fName2 &= Left(fName, fLoc2) & Format(lc + 1, "000") & fExt
             End If
         Else
-            fName2 &= Left(fName, Len(fName) - (Len(fExt) + 1)) & "_001." & fExt
+            fName2 &= Left(fName, Len(fName) - Len(fExt)) & "_001" & fExt
         End If
         Return fName2
 

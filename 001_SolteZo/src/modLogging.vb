@@ -19,6 +19,7 @@ Module modLogging
             MessageQ(MessageIPtr) = Now() & " -- " & l
             MessageIPtr += 1
             If MessageIPtr > MessageQSize Then MessageIPtr = 1
+            FlushLogMessageQueue()
         Next
         FlushLogMessageQueue()
     End Sub

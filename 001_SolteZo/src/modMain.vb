@@ -368,10 +368,10 @@ Module modMain
         iFileCount = 0
 LLoop:
         ' Deletes the file with the oldest last-write time, one per pass, until no more than
-        ' iMaxFiles match. Returns the number of files deleted.
+        ' iMaxFiles match, or until a file cannot be deleted. Returns the number of files deleted.
         If Directory.GetFiles(strFolderPath, strFilter).Count > iMaxFiles Then
             strOldestFileName = ""
-            dOldestFileTime = Now()
+            dOldestFileTime = Date.MaxValue
             For Each strFilename In Directory.GetFiles(strFolderPath, strFilter)
                 If File.GetLastWriteTime(strFilename) < dOldestFileTime Then
                     dOldestFileTime = File.GetLastWriteTime(strFilename)
@@ -380,7 +380,7 @@ LLoop:
             Next
 
             If strOldestFileName <> "" Then
-                MyFileDelete(strOldestFileName)
+                If Not MyFileDelete(strOldestFileName) Then Return iFileCount
                 iFileCount += 1
             End If
             GoTo LLoop

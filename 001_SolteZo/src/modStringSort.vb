@@ -50,7 +50,7 @@ Module modStringSort
                         sString2 = ""
                 End Select
 
-                If CompareStrings(sString1, sString2) = True Then
+                If CompareStrings(sString2, sString1) = True Then
                     KeySort = TempKeys(i)
                     TempKeys(i) = TempKeys(i + 1)
                     TempKeys(i + 1) = KeySort
@@ -103,7 +103,7 @@ Module modStringSort
                         bChange = True
                     End If
                 Else
-                    If CompareStrings(vAry(i + 1), vAry(i)) = False Then
+                    If CompareStrings(vAry(i), vAry(i + 1)) = True Then
                         tHoldVal = vAry(i)
                         vAry(i) = vAry(i + 1)
                         vAry(i + 1) = tHoldVal
