@@ -89,6 +89,12 @@ Public Class ServiceTests
             Dim from As IPEndPoint = Nothing
             Assert.Equal("HOSTNAME: 127.0.0.1", Encoding.ASCII.GetString(u.Receive(from)))
         End Using
+        ' The update timer still runs when startup stopped before the UDP listener was made.
+        Using svc As New VV.FrmMain
+            GetType(VV.FrmMain).GetField("TMRAutoSave", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(svc, Now)
+            Service.Private_(svc, "TmrUpdate_Tick", svc, EventArgs.Empty)
+            Assert.True(svc.tmrUpdate.Enabled)
+        End Using
     End Sub
 
     <Fact> Public Sub V10_LicenseFileIsSavedWithTheMachineKeyAndReadAtStart()
@@ -126,6 +132,16 @@ Public Class ServiceTests
         End Try
         Assert.Equal("first line" & vbCrLf, File.ReadAllText(Path.Combine(dir, "valsavan_log_001.txt")))
         Assert.Equal("second line" & vbCrLf, File.ReadAllText(logFile))
+        File.WriteAllText(Path.Combine(dir, "valsavan_log"), "")
+        Assert.Equal(Path.Combine(dir, "valsavan_log_001"), VV.GetUniqueFileName(Path.Combine(dir, "valsavan_log")))
+        For i As Integer = 1 To 12
+            File.WriteAllText(Path.Combine(dir, "valsavan_" & i & ".txt"), "")
+            File.SetLastWriteTime(Path.Combine(dir, "valsavan_" & i & ".txt"), Now.AddDays(i - 1.5))
+        Next
+        Dim cleanup = Threading.Tasks.Task.Run(Function() VV.CleanupFolder(dir, "valsavan_*.txt", 10))
+        Assert.True(cleanup.Wait(10000))
+        Assert.Equal(4, cleanup.Result)
+        Assert.True(File.Exists(Path.Combine(dir, "valsavan_3.txt")))
 
         Using f As New Form With {.Name = "PositionTest", .StartPosition = FormStartPosition.Manual}
             f.SetBounds(40, 50, 300, 200)

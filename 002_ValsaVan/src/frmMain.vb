@@ -173,6 +173,7 @@ Public Class FrmMain
         ' Check for new UDP messages
         Dim strUDPMsg As String
         Dim strProcessedUDPMsg As String
+        If IsNothing(mySocketUDP) Then CreateNewUDPListener()
         strUDPMsg = mySocketUDP.GetData()
         If strUDPMsg <> "" Then
             AddToLog("UDP DataArrival (" & strUDPMsg.Length & " bytes)  " & strUDPMsg)

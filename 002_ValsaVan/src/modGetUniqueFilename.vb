@@ -22,7 +22,7 @@ MFDErr:
     Private Function IncrementFileName(fPath As String) As String
         Dim fPathOnly As String = GetFilePath(fPath)
         Dim fNamePart As String = GetFileName(fPath)
-        Dim fExtension As String = GetFileExtension(fPath)
+        Dim fExtension As String = GetFileExtension(fNamePart)
         Dim newFileName As String = ""
         Dim p1 As Integer
         Dim jj As Integer
@@ -33,19 +33,20 @@ MFDErr:
         jj = InStrRev(fNamePart, "_")
 
         If fPathOnly <> "" Then newFileName = fPathOnly & "\"
+        If fExtension <> "" Then fExtension = "." & fExtension
         If jj > 0 Then
             p1 = jj
             value = GetValue(fNamePart, jj)
 
-            If value = 0 Then
+            If value = 0 Or jj <= Len(fNamePart) - Len(fExtension) Then
                 ' at this point the jj pointer is pointing at the first character after the numeric field
-                newFileName &= Microsoft.VisualBasic.Left(fNamePart, Len(fNamePart) - (Len(fExtension) + 1)) & "_001" & "." & fExtension
+                newFileName &= Microsoft.VisualBasic.Left(fNamePart, Len(fNamePart) - Len(fExtension)) & "_001" & fExtension
             Else
                 ' p1 still includes the underscore, so only the digits after it are replaced.
-                newFileName &= Microsoft.VisualBasic.Left(fNamePart, p1) & Format(value + 1, "000") & "." & fExtension
+                newFileName &= Microsoft.VisualBasic.Left(fNamePart, p1) & Format(value + 1, "000") & fExtension
             End If
         Else
-            newFileName &= Microsoft.VisualBasic.Left(fNamePart, Len(fNamePart) - (Len(fExtension) + 1)) & "_001" & "." & fExtension
+            newFileName &= Microsoft.VisualBasic.Left(fNamePart, Len(fNamePart) - Len(fExtension)) & "_001" & fExtension
         End If
 
         Return newFileName

@@ -2,7 +2,8 @@ Module modLogging
 
     ''' <summary>
     ''' A ring buffer. Slot 0 is used only before the first wrap, and then the pointers cycle 1-250.
-    ''' Flushing must keep pace: if more than 250 lines are added, unread lines are overwritten.
+    ''' Flushing must keep pace: from the 250th line added between flushes, the oldest unread lines
+    ''' are overwritten.
     ''' </summary>
     Public Const MessageQSize As Integer = 250
     Public MessageIPtr As Integer
@@ -25,6 +26,8 @@ Module modLogging
             MessageIPtr += 1
 
             If MessageIPtr > MessageQSize Then MessageIPtr = 1
+            ' A full queue drops its oldest line, so the pointers never meet with lines unread.
+            If MessageIPtr = MessageOPtr Then MessageOPtr = MessageOPtr Mod MessageQSize + 1
         Next
 
     End Sub

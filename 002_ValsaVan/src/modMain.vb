@@ -239,7 +239,7 @@ L0:
 
     ''' <summary>
     ''' Each pass rescans the folder and deletes the one file with the oldest last-write time, until
-    ''' at most iMaxFiles match strFilter. Returns the number deleted.
+    ''' at most iMaxFiles match strFilter, or until a file cannot be deleted. Returns the number deleted.
     ''' </summary>
     Public Function CleanupFolder(ByVal strFolderPath As String, ByVal strFilter As String, ByVal iMaxFiles As Integer) As Integer
         On Error GoTo L0
@@ -249,7 +249,7 @@ L0:
         iRet = 0
         While System.IO.Directory.GetFiles(strFolderPath, strFilter).Count > iMaxFiles
             strFile = ""
-            dFile = Now
+            dFile = Date.MaxValue
             For Each myFile As String In System.IO.Directory.GetFiles(strFolderPath, strFilter)
                 If System.IO.File.GetLastWriteTime(myFile) < dFile Then
                     dFile = System.IO.File.GetLastWriteTime(myFile)
@@ -257,7 +257,7 @@ L0:
                 End If
             Next
             If strFile <> "" Then
-                MyFileDelete(strFile)
+                If Not MyFileDelete(strFile) Then Return iRet
                 iRet += 1
             End If
         End While

@@ -90,6 +90,7 @@ Public Class ucSocketControl
 
     Dim myProtocol As ProtocolEnum = ProtocolEnum.NONE
     Private strRcvData As String
+    Private ReadOnly RcvDataLock As New Object
     Private blnConnectRequest As Boolean = False
     Private myThreadTask As System.Threading.Thread
     Private myUDPListenerTask As System.Threading.Thread
@@ -377,9 +378,11 @@ Public Class ucSocketControl
 
         Dim myData As String
 
-        myData = strRcvData
-        ' Hands over everything received since the last call and empties the buffer.
-        strRcvData = ""
+        SyncLock RcvDataLock
+            myData = strRcvData
+            ' Hands over everything received since the last call and empties the buffer.
+            strRcvData = ""
+        End SyncLock
         Return myData
 
     End Function
@@ -388,8 +391,10 @@ Public Class ucSocketControl
 
         Dim myData As String
 
-        myData = strRcvData
-        strRcvData = ""
+        SyncLock RcvDataLock
+            myData = strRcvData
+            strRcvData = ""
+        End SyncLock
         ' Returns Nothing when no data is buffered.
         Return StringToByteArray(myData)
 
@@ -477,7 +482,6 @@ Public Class ucSocketControl
                                 If intP > 0 Then myListenerIP = Microsoft.VisualBasic.Strings.Left(strAddress, intP - 1)
                             End If
                             IsConnected = True
-                            RaiseEvent Connected(Me)
                         Catch ex As Exception
                             Dim e As System.Exception
                             e = ex
@@ -495,7 +499,9 @@ Public Class ucSocketControl
                                     myBuff = New Byte(myTCPClient.ReceiveBufferSize) {}
                                     i = myStream.Read(myBuff, 0, myBuff.Length)
                                     strRcvData_ = ByteArrayToString(myBuff, i)
-                                    If (strRcvData_ <> ControlChars.NullChar) And (strRcvData_ <> _DNUL) Then strRcvData &= strRcvData_
+                                    SyncLock RcvDataLock
+                                        If (strRcvData_ <> ControlChars.NullChar) And (strRcvData_ <> _DNUL) Then strRcvData &= strRcvData_
+                                    End SyncLock
                                     blnDataIN = True
                                 End If
                             End If
@@ -552,7 +558,9 @@ Public Class ucSocketControl
                 ' endpoint.
                 myBuff = myUDPRcv.Receive(myIP)
                 strRcvData_ = ByteArrayToString(myBuff, myBuff.Length)
-                strRcvData &= strRcvData_
+                SyncLock RcvDataLock
+                    strRcvData &= strRcvData_
+                End SyncLock
                 RaiseEvent DataArrival(Me)
             Catch ex As Exception
                 Dim e As System.Exception
