@@ -224,8 +224,7 @@ Public Class FrmMain
                 Dim strItem As String = IO.Path.Combine(AppPath, "Manuals", "SolteZo Help.chm")
                 If Not File.Exists(strItem) Then MyMsgBox("Could not find the help file!" & vbCrLf & vbCrLf &
                     "Please check that this application is installed correctly," & vbCrLf &
-                    "and reinstall it if neccessary.", MsgBoxStyle.Exclamation, MyAppName, FormStartPosition.CenterScreen, 60000)
-                If File.Exists(strItem) Then Call ShellFile(strItem)
+                    "and reinstall it if neccessary.", MsgBoxStyle.Exclamation, MyAppName, FormStartPosition.CenterScreen, 60000) Else Call ShellFile(strItem)
             Case "MNUHELPABOUT"
                 frmSplash.ShowDialog()
 

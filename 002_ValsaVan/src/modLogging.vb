@@ -26,7 +26,7 @@ Module modLogging
             MessageIPtr += 1
 
             If MessageIPtr > MessageQSize Then MessageIPtr = 1
-            ' A full queue drops its oldest line, so the pointers never meet with lines unread.
+            ' A full queue drops its oldest unread line.
             If MessageIPtr = MessageOPtr Then MessageOPtr = MessageOPtr Mod MessageQSize + 1
         Next
 
