@@ -30,20 +30,20 @@ Public Class FrmMain
         MyFileDelete(UIReplyFile)
         MyFileDelete(UIUpdateFile)
         '
-        lvKeys.Columns(0).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 1", "282"))
-        lvKeys.Columns(1).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 2", "357"))
-        lvKeys.Columns(2).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 3", "144"))
-        lvKeys.Columns(3).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 4", "172"))
-        lvKeys.Columns(4).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 5", "250"))
-        lvKeys.Columns(5).Width = Val(GetSetting(MyAppName & ".v3", "General", "Column 6", "150"))
+        lvKeys.Columns(0).Width = Val(GetSetting(RegT, "General", "Column 1", "282"))
+        lvKeys.Columns(1).Width = Val(GetSetting(RegT, "General", "Column 2", "357"))
+        lvKeys.Columns(2).Width = Val(GetSetting(RegT, "General", "Column 3", "144"))
+        lvKeys.Columns(3).Width = Val(GetSetting(RegT, "General", "Column 4", "172"))
+        lvKeys.Columns(4).Width = Val(GetSetting(RegT, "General", "Column 5", "250"))
+        lvKeys.Columns(5).Width = Val(GetSetting(RegT, "General", "Column 6", "150"))
         '
-        viewKey04 = CBool(Val(GetSetting(MyAppName & ".v3", "General", "View Keys 04", "-1")))
+        viewKey04 = CBool(Val(GetSetting(RegT, "General", "View Keys 04", "-1")))
         mnuViewEvnoLio.Checked = viewKey04
-        viewKey05 = CBool(Val(GetSetting(MyAppName & ".v3", "General", "View Keys 05", "-1")))
+        viewKey05 = CBool(Val(GetSetting(RegT, "General", "View Keys 05", "-1")))
         mnuViewStickFont.Checked = viewKey05
-        viewKey06 = CBool(Val(GetSetting(MyAppName & ".v3", "General", "View Keys 06", "-1")))
+        viewKey06 = CBool(Val(GetSetting(RegT, "General", "View Keys 06", "-1")))
         mnuViewStickFontEditor.Checked = viewKey06
-        viewKey07 = CBool(Val(GetSetting(MyAppName & ".v3", "General", "View Keys 07", "-1")))
+        viewKey07 = CBool(Val(GetSetting(RegT, "General", "View Keys 07", "-1")))
         mnuViewSketchNC.Checked = viewKey07
         '
         Me.Text = MyAppVersion
@@ -96,16 +96,16 @@ Public Class FrmMain
         MyFileDelete(UIReplyFile)
         MyFileDelete(UIUpdateFile)
 
-        SaveSetting(MyAppName & ".v3", "General", "Column 1", lvKeys.Columns(0).Width)
-        SaveSetting(MyAppName & ".v3", "General", "Column 2", lvKeys.Columns(1).Width)
-        SaveSetting(MyAppName & ".v3", "General", "Column 3", lvKeys.Columns(2).Width)
-        SaveSetting(MyAppName & ".v3", "General", "Column 4", lvKeys.Columns(3).Width)
-        SaveSetting(MyAppName & ".v3", "General", "Column 5", lvKeys.Columns(4).Width)
-        SaveSetting(MyAppName & ".v3", "General", "Column 6", lvKeys.Columns(5).Width)
-        SaveSetting(MyAppName & ".v3", "General", "View Keys 04", CLng(viewKey04))
-        SaveSetting(MyAppName & ".v3", "General", "View Keys 05", CLng(viewKey05))
-        SaveSetting(MyAppName & ".v3", "General", "View Keys 06", CLng(viewKey06))
-        SaveSetting(MyAppName & ".v3", "General", "View Keys 07", CLng(viewKey07))
+        SaveSetting(RegT, "General", "Column 1", lvKeys.Columns(0).Width)
+        SaveSetting(RegT, "General", "Column 2", lvKeys.Columns(1).Width)
+        SaveSetting(RegT, "General", "Column 3", lvKeys.Columns(2).Width)
+        SaveSetting(RegT, "General", "Column 4", lvKeys.Columns(3).Width)
+        SaveSetting(RegT, "General", "Column 5", lvKeys.Columns(4).Width)
+        SaveSetting(RegT, "General", "Column 6", lvKeys.Columns(5).Width)
+        SaveSetting(RegT, "General", "View Keys 04", CLng(viewKey04))
+        SaveSetting(RegT, "General", "View Keys 05", CLng(viewKey05))
+        SaveSetting(RegT, "General", "View Keys 06", CLng(viewKey06))
+        SaveSetting(RegT, "General", "View Keys 07", CLng(viewKey07))
         '
         FlushLogMessageQueue()
     End Sub
@@ -200,22 +200,22 @@ Public Class FrmMain
                 CMD_SetListenerPortNumber()
             Case "MNUVIEWEVNOLIO"
                 If viewKey04 Then viewKey04 = False Else viewKey04 = True
-                SaveSetting(MyAppName & ".v3", "General", "View Keys 04", CLng(viewKey04))
+                SaveSetting(RegT, "General", "View Keys 04", CLng(viewKey04))
                 mnuViewEvnoLio.Checked = viewKey04
                 Call CMD_Get_License_File()
             Case "MNUVIEWSTICKFONT"
                 If viewKey05 Then viewKey05 = False Else viewKey05 = True
-                SaveSetting(MyAppName & ".v3", "General", "View Keys 05", CLng(viewKey05))
+                SaveSetting(RegT, "General", "View Keys 05", CLng(viewKey05))
                 mnuViewStickFont.Checked = viewKey05
                 Call CMD_Get_License_File()
             Case "MNUVIEWSTICKFONTEDITOR"
                 If viewKey06 Then viewKey06 = False Else viewKey06 = True
-                SaveSetting(MyAppName & ".v3", "General", "View Keys 06", CLng(viewKey06))
+                SaveSetting(RegT, "General", "View Keys 06", CLng(viewKey06))
                 mnuViewStickFontEditor.Checked = viewKey06
                 Call CMD_Get_License_File()
             Case "MNUVIEWSKETCHNC"
                 If viewKey07 Then viewKey07 = False Else viewKey07 = True
-                SaveSetting(MyAppName & ".v3", "General", "View Keys 07", CLng(viewKey07))
+                SaveSetting(RegT, "General", "View Keys 07", CLng(viewKey07))
                 mnuViewSketchNC.Checked = viewKey07
                 Call CMD_Get_License_File()
             Case "MNUVIEWREFRESH"

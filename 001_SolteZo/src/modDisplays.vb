@@ -14,7 +14,6 @@ Module modDisplays
 
         Dim KeyName As String
         Dim cDisplay As DisplayInfoStruct
-        Const RegKey As String = "SolteZo.v3"
 
         KeyName = myForm.Name.ToLower       ' GET FORM NAME
         ' GET FORM SIZE/LOCATION
@@ -25,18 +24,18 @@ Module modDisplays
         If KeyName = "" Then Exit Sub       ' EXIT ON BLANK KEY NAME
 
         ' GET CURRENT DISPLAY SETTING
-        cDisplay = StringToDisplay(GetSetting(RegKey, "Display", KeyName & "_display", DisplayToString(CurrentDisplay)))
+        cDisplay = StringToDisplay(GetSetting(RegT, "Display", KeyName & "_display", DisplayToString(CurrentDisplay)))
         ' CHECK FOR DISPLAY/RESOLUTION CHANGE
         If CurrentDisplay.NumDisplays < cDisplay.NumDisplays Or CurrentDisplay.Width <> cDisplay.Width Or CurrentDisplay.Height <> cDisplay.Height Then
             FormCenterOnScreen(myForm, mLeft, mTop, mWidth, mHeight)
         End If
-        SaveSetting(RegKey, "Display", KeyName & "_state", myForm.WindowState.ToString)
-        SaveSetting(RegKey, "Display", KeyName & "_display", DisplayToString(CurrentDisplay))
+        SaveSetting(RegT, "Display", KeyName & "_state", myForm.WindowState.ToString)
+        SaveSetting(RegT, "Display", KeyName & "_display", DisplayToString(CurrentDisplay))
         If myForm.WindowState = FormWindowState.Normal Then
-            SaveSetting(RegKey, "Display", KeyName & "_left", mLeft)
-            SaveSetting(RegKey, "Display", KeyName & "_width", mWidth)
-            SaveSetting(RegKey, "Display", KeyName & "_top", mTop)
-            SaveSetting(RegKey, "Display", KeyName & "_height", mHeight)
+            SaveSetting(RegT, "Display", KeyName & "_left", mLeft)
+            SaveSetting(RegT, "Display", KeyName & "_width", mWidth)
+            SaveSetting(RegT, "Display", KeyName & "_top", mTop)
+            SaveSetting(RegT, "Display", KeyName & "_height", mHeight)
         End If
     End Sub
 
@@ -45,17 +44,16 @@ Module modDisplays
         Dim KeyName As String
         Dim mState As String
         Dim cDisplay As DisplayInfoStruct
-        Const RegKey As String = "SolteZo.v3"
 
         KeyName = myForm.Name.ToLower
-        cDisplay = StringToDisplay(GetSetting(RegKey, "Display", KeyName & "_display", DisplayToString(CurrentDisplay)))
+        cDisplay = StringToDisplay(GetSetting(RegT, "Display", KeyName & "_display", DisplayToString(CurrentDisplay)))
 
         ' GET FORM POSITION, WIDTH, AND HEIGHT VALUES
-        Dim mLeft As String = GetSetting(RegKey, "Display", KeyName & "_left", "")
-        Dim mTop As String = GetSetting(RegKey, "Display", KeyName & "_top", "")
-        Dim mWidth As String = GetSetting(RegKey, "Display", KeyName & "_width", "")
-        Dim mHeight As String = GetSetting(RegKey, "Display", KeyName & "_height", "")
-        mState = GetSetting(RegKey, "Display", KeyName & "_state", FormWindowState.Normal.ToString)
+        Dim mLeft As String = GetSetting(RegT, "Display", KeyName & "_left", "")
+        Dim mTop As String = GetSetting(RegT, "Display", KeyName & "_top", "")
+        Dim mWidth As String = GetSetting(RegT, "Display", KeyName & "_width", "")
+        Dim mHeight As String = GetSetting(RegT, "Display", KeyName & "_height", "")
+        mState = GetSetting(RegT, "Display", KeyName & "_state", FormWindowState.Normal.ToString)
         ' SHOULD NEVER OCCUR
         If KeyName = "" Or mLeft = "" Or mTop = "" Or mWidth = "" Or mHeight = "" Then FormCenterOnScreen(myForm, mLeft, mTop, mWidth, mHeight)
         ' CHECK FOR DISPLAY/RESOLUTION CHANGE

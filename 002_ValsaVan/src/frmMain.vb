@@ -46,10 +46,10 @@ Public Class FrmMain
             ListenerIPAddress = ListenerIPAddress
             ListenerPortNumber = ListenerPortNumber
 
-            AddToLog(StrDup(80, "*"))
-            AddToLog(CenterString("  EvnoLio network license manager service is starting  ", 80, "*"))
-            AddToLog(CenterString("  EvnoLio LORVIRA Service " & MyAppVersion & "  ", 80, "*"))
-            AddToLog(StrDup(80, "*"))
+            AddToLog(StrDup(MsgWidth, "*"))
+            AddToLog(CenterString("  EvnoLio network license manager service is starting  ", MsgWidth, "*"))
+            AddToLog(CenterString("  EvnoLio LORVIRA Service " & MyAppVersion & "  ", MsgWidth, "*"))
+            AddToLog(StrDup(MsgWidth, "*"))
             If IO.File.Exists(logFilePath) = False Then IO.File.WriteAllText(logFilePath, Now() & " -- Log file created" & vbNewLine)
             AddToLog("TCP port number is set to:  " & ListenerPortNumber)
             If AllowLicenseCheckout = True Then
@@ -107,9 +107,9 @@ Public Class FrmMain
         UICommandFileWatcherEnable(True)
         SplitContainer1.SplitterDistance = SavedSplitterPosition
 
-        AddToLog(StrDup(80, "*"))
-        AddToLog(CenterString("  Startup completed  ", 80, "*"))
-        AddToLog(StrDup(80, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
+        AddToLog(CenterString("  Startup completed  ", MsgWidth, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
     End Sub
 
     Private Sub FrmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
@@ -120,9 +120,9 @@ Public Class FrmMain
 
         SaveLicenseFile()
 
-        AddToLog(StrDup(80, "*"))
-        AddToLog(CenterString("  EvnoLio network license manager service is closing  ", 80, "*"))
-        AddToLog(StrDup(80, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
+        AddToLog(CenterString("  EvnoLio network license manager service is closing  ", MsgWidth, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
     End Sub
 
     Private Sub FrmMain_Resize(sender As Object, e As EventArgs) Handles Me.Resize

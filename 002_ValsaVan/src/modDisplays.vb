@@ -26,36 +26,36 @@ Module modDisplays
 
         ' With nothing stored yet, the default is the current signature, so a first save never
         ' counts as a display change.
-        DSize = StringToDisplay(GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_display", DisplayToString(CurrentDisplay())))
+        DSize = StringToDisplay(GetSetting(RegT, "Display", fForm & "_display", DisplayToString(CurrentDisplay())))
         ' Fewer screens, or a different total width or height, means the stored coordinates may
         ' now be off-screen. The form is then recentred on the primary screen.
         If CurrentDisplay().NumDisplays < DSize.NumDisplays Or CurrentDisplay.Width <> DSize.Width Or CurrentDisplay.Height <> DSize.Height Then
             GetDefaultFormPosition(myForm, FLeft, FTop, FWidth, FHeight)
         End If
-        SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_state", myForm.WindowState.ToString)
+        SaveSetting(RegT, "Display", fForm & "_state", myForm.WindowState.ToString)
         ' Written after the comparison, so the next call compares against the setup in use now.
-        SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_display", DisplayToString(CurrentDisplay()))
+        SaveSetting(RegT, "Display", fForm & "_display", DisplayToString(CurrentDisplay()))
 
         If myForm.WindowState = FormWindowState.Normal Then
-            SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_left", FLeft)
-            SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_width", FWidth)
-            SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_top", FTop)
-            SaveSetting("EvnoLio LORVIRA Service", "Display", fForm & "_height", FHeight)
+            SaveSetting(RegT, "Display", fForm & "_left", FLeft)
+            SaveSetting(RegT, "Display", fForm & "_width", FWidth)
+            SaveSetting(RegT, "Display", fForm & "_top", FTop)
+            SaveSetting(RegT, "Display", fForm & "_height", FHeight)
         End If
     End Sub
 
     Public Sub RestoreFormPosition(ByRef myForm As Windows.Forms.Form)
         Dim DSize As DisplayInfoStruct
         Dim fForm As String = myForm.Name.ToLower
-        Dim FLeft As String = GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_left", "")
-        Dim FTop As String = GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_top", "")
-        Dim FWidth As String = GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_width", "")
-        Dim FHeight As String = GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_height", "")
+        Dim FLeft As String = GetSetting(RegT, "Display", fForm & "_left", "")
+        Dim FTop As String = GetSetting(RegT, "Display", fForm & "_top", "")
+        Dim FWidth As String = GetSetting(RegT, "Display", fForm & "_width", "")
+        Dim FHeight As String = GetSetting(RegT, "Display", fForm & "_height", "")
         ' The state is stored as the enum name, for example "Maximized". Enum.Parse below throws
         ' on any other text.
-        Dim FState As String = GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_state", FormWindowState.Normal.ToString)
+        Dim FState As String = GetSetting(RegT, "Display", fForm & "_state", FormWindowState.Normal.ToString)
 
-        DSize = StringToDisplay(GetSetting("EvnoLio LORVIRA Service", "Display", fForm & "_display", DisplayToString(CurrentDisplay())))
+        DSize = StringToDisplay(GetSetting(RegT, "Display", fForm & "_display", DisplayToString(CurrentDisplay())))
 
         If fForm = "" Or FLeft = "" Or FTop = "" Or FWidth = "" Or FHeight = "" Then
             GetDefaultFormPosition(myForm, FLeft, FTop, FWidth, FHeight)

@@ -61,22 +61,22 @@ Module modNetwork
                 NetworkAdaptersChanged = False
             Else
                 ' Changes detected...
-                AddToLog(StrDup(80, "*"))
-                AddToLog(CenterString("  Changes have been detected in the network configuration  ", 80, "*"))
-                AddToLog(StrDup(80, "*"))
+                AddToLog(StrDup(MsgWidth, "*"))
+                AddToLog(CenterString("  Changes have been detected in the network configuration  ", MsgWidth, "*"))
+                AddToLog(StrDup(MsgWidth, "*"))
                 NetworkAdaptersChanged = True
-                AddToLog(StrDup(80, "*"))
+                AddToLog(StrDup(MsgWidth, "*"))
                 AddToLog("Old adapter config:")
                 For Each myAdapter As NetworkAdapterInfoStruct In myOldNetworkAdapters
                     If myAdapter.Name <> "" Then AddToLog(myAdapter.Summary)
                 Next
-                AddToLog(StrDup(80, "*"))
+                AddToLog(StrDup(MsgWidth, "*"))
                 AddToLog("")
                 AddToLog("New adapter config:")
                 For Each myAdapter As NetworkAdapterInfoStruct In myNetworkAdapters
                     If myAdapter.Name <> "" Then AddToLog(myAdapter.Summary)
                 Next
-                AddToLog(StrDup(80, "*"))
+                AddToLog(StrDup(MsgWidth, "*"))
             End If
 
             ' An index of 0 means not found. The flag is forced on when the saved description or
@@ -105,14 +105,14 @@ Module modNetwork
     ''' the monitoring thread's next comparison.
     ''' </summary>
     Public Sub ShowNetworkAdapterSummary()
-        AddToLog(StrDup(80, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
         AddToLog("Network adapter summary:")
         GetNetworkAdapters()
         For Each myAdapter As NetworkAdapterInfoStruct In myNetworkAdapters
             If myAdapter.Name <> "" Then AddToLog(myAdapter.Summary)
         Next
         AddToLog(PadString("Default gateway IP address", 26, " ") & "  :  " & GetGatewayIPAddress)
-        AddToLog(StrDup(80, "*"))
+        AddToLog(StrDup(MsgWidth, "*"))
     End Sub
 
 #End Region
