@@ -72,10 +72,10 @@ Module modDisplays
         Dim x As Integer = Screen.PrimaryScreen.Bounds.Width
         Dim y As Integer = Screen.PrimaryScreen.Bounds.Height
 
-        myForm.Left = CInt(CStr(x / 2 - myForm.Width / 2))
-        myForm.Top = CInt(CStr(y / 2 - myForm.Height / 2))
-        myForm.Width = CInt(CStr(myForm.Width) + 1)
-        myForm.Height = CInt(CStr(myForm.Height) + 1)
+        myForm.Left = CInt(x / 2 - myForm.Width / 2)
+        myForm.Top = CInt(y / 2 - myForm.Height / 2)
+        myForm.Width = myForm.Width + 1
+        myForm.Height = myForm.Height + 1
 
     End Sub
 
@@ -86,17 +86,17 @@ Module modDisplays
 
         fLeft = CStr(x / 2 - myForm.Width / 2)
         fTop = CStr(y / 2 - myForm.Height / 2)
-        fWidth = CStr(CStr(myForm.Width) + 1)
-        fHeight = CStr(CStr(myForm.Height) + 1)
+        fWidth = CStr(myForm.Width + 1)
+        fHeight = CStr(myForm.Height + 1)
 
     End Sub
 
     Public Sub FormCenterOnForm(ByVal ParentForm As Form, ByRef myForm As Form)
 
-        myForm.Left = CInt(CStr(ParentForm.Left + (ParentForm.Width / 2) - (myForm.Width / 2)))
-        myForm.Top = CInt(CStr(ParentForm.Top + (ParentForm.Height / 2) - (myForm.Height / 2)))
-        myForm.Width = CInt(CStr(myForm.Width) + 1)
-        myForm.Height = CInt(CStr(myForm.Height) + 1)
+        myForm.Left = CInt(ParentForm.Left + (ParentForm.Width / 2) - (myForm.Width / 2))
+        myForm.Top = CInt(ParentForm.Top + (ParentForm.Height / 2) - (myForm.Height / 2))
+        myForm.Width = myForm.Width + 1
+        myForm.Height = myForm.Height + 1
 
     End Sub
 
@@ -104,8 +104,8 @@ Module modDisplays
 
         fLeft = CStr(ParentForm.Left + (ParentForm.Width / 2) - (myForm.Width / 2))
         fTop = CStr(ParentForm.Top + (ParentForm.Height / 2) - (myForm.Height / 2))
-        fWidth = CStr(CStr(myForm.Width) + 1)
-        fHeight = CStr(CStr(myForm.Height) + 1)
+        fWidth = CStr(myForm.Width + 1)
+        fHeight = CStr(myForm.Height + 1)
 
     End Sub
 

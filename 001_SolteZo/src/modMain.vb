@@ -79,7 +79,6 @@ Module modMain
     Public Function GetDblValue(iString As String, ByRef iPtr As Integer, Optional iDigitsOnly As Boolean = False) As Double
         Dim [cStr] As String
         Dim iStr As String
-        Dim odV As Double
         Dim iValidStr As String
 
         iValidStr = "0123456789-+."
@@ -95,8 +94,7 @@ Module modMain
             End If
             iPtr += 1
         Loop
-        odV = Val(iStr)
-        Return odV
+        Return Val(iStr)
     End Function
     Public Function GetKeyIndex(iSerialNumber As String) As Integer
         Dim iC, iM As Integer

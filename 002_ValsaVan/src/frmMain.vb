@@ -552,7 +552,7 @@ ErrorHandler:
         sKey = GetEncryptKey("SolteZo" & GetVolumeSN() & "EvnoLio Software LLC", 512)
 
         For intChar = 1 To Len(fFile)
-            fEnc = fEnc & Chr(CInt(Asc(Mid(fFile, intChar, 1))) Xor CInt(Asc(Mid(sKey, charCount))))
+            fEnc = fEnc & Chr(Asc(Mid(fFile, intChar, 1)) Xor Asc(Mid(sKey, charCount)))
             charCount = charCount + 1
 
             If charCount > Len(sKey) Then charCount = 1
@@ -614,7 +614,7 @@ ErrorHandler:
         cnt = 1
         Do Until cnt > tLen
             intResult = Base16To10(UCase(Mid(strKeyFile, ((cnt * 3) - 2), 2)))
-            result = result & Chr(intResult Xor CInt(Asc(Mid(strKey, intCharCount, 1))))
+            result = result & Chr(intResult Xor Asc(Mid(strKey, intCharCount, 1)))
 
             cnt = cnt + 1
 
@@ -1246,7 +1246,7 @@ ErrorHandler:
         ' Set the use of 1-way activation
         On Error GoTo ErrorHandler
         value = GetSplitItem(strMsg, 1)
-        If value <> "" Then AllowLicenseCheckout = If(value = "TRUE", True, False)
+        If value <> "" Then AllowLicenseCheckout = (value = "TRUE")
         If value <> "" Then AddToLog("The state of the ""allow license checkout"" setting was changed to " & value)
 
         If AllowLicenseCheckout = True Then

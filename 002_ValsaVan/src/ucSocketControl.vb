@@ -204,8 +204,6 @@ Public Class ucSocketControl
     ' Connect: Called by a client to connect to a TCP host
     Public Function Connect(Optional ByVal strRemoteHost As String = "", Optional ByVal strRemotePort As String = "") As Boolean
 
-        Dim e As System.Exception
-
         ' Empty arguments keep the current RemoteHost and RemotePort. Invalid values are dropped
         ' by the property setters.
         If strRemoteHost <> "" Then RemoteHost = strRemoteHost
@@ -229,7 +227,6 @@ Public Class ucSocketControl
             Loop Until recvTimeout.ElapsedMilliseconds >= 10000
 
         Catch ex As System.Exception
-            e = ex
             RaiseEvent SocketError(Me, 1, "Connection error!")
             Return False
         End Try
@@ -242,8 +239,6 @@ Public Class ucSocketControl
     ' Setup to listen for a TCP or UDP connection
     ' Call Accept to accept the pending connection
     Public Sub Listen(ByVal strListenerIP As String, ByVal strRxPort As String, ByVal strTxPort As String)
-
-        Dim e As System.Exception
 
         ' The IP is stored without IsValidIP. A malformed value fails in IPAddress.Parse and is
         ' reported as error 3.
@@ -277,7 +272,6 @@ Public Class ucSocketControl
                     IsConnected = True
             End Select
         Catch ex As Exception
-            e = ex
             RaiseEvent SocketError(Me, 3, "Error opening listener!")
         End Try
 
@@ -286,13 +280,10 @@ Public Class ucSocketControl
     ' Accept a pending connection from a TCP listener
     Public Sub Accept()
 
-        Dim e As Exception
-
         If IsListening And Not IsConnected Then
             Try
                 ' Checking Pending first means Accept never blocks waiting for a client.
                 If myTCPListener.Pending Then
-                    myTCPClient = New TcpClient
                     myTCPClient = myTCPListener.AcceptTcpClient
                     mySocket = myTCPClient.Client
                     myStream = myTCPClient.GetStream()
@@ -305,7 +296,6 @@ Public Class ucSocketControl
                     RaiseEvent Connected(Me)
                 End If
             Catch ex As Exception
-                e = ex
                 IsConnected = False
                 RaiseEvent SocketError(Me, 4, "Connection error!")
             End Try
@@ -315,8 +305,6 @@ Public Class ucSocketControl
     End Sub
 
     Public Sub Disconnect()
-
-        Dim e As System.Exception
 
         Try
             ' The UDP receiver thread is normally blocked in Receive, so it is aborted rather than
@@ -362,7 +350,6 @@ Public Class ucSocketControl
             End If
 
         Catch ex As Exception
-            e = ex
             RaiseEvent SocketError(Me, 5, "TCP disconnect error!")
         End Try
 
@@ -449,8 +436,6 @@ Public Class ucSocketControl
             RaiseEvent SendComplete(Me)
 
         Catch ex As Exception
-            Dim e As System.Exception
-            e = ex
             RaiseEvent SocketError(Me, 6, "Data send error!")
 
         End Try
@@ -483,8 +468,6 @@ Public Class ucSocketControl
                             End If
                             IsConnected = True
                         Catch ex As Exception
-                            Dim e As System.Exception
-                            e = ex
                             IsConnected = False
                             RaiseEvent SocketError(Me, 7, "Connection error!")
                         End Try
@@ -506,8 +489,6 @@ Public Class ucSocketControl
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim e As System.Exception
-                            e = ex
                             RaiseEvent SocketError(Me, 8, "TCP data read error!")
                         End Try
                     Else
@@ -522,8 +503,6 @@ Public Class ucSocketControl
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim e As System.Exception
-                            e = ex
                             RaiseEvent SocketError(Me, 9, "TCP connection error!")
                         End Try
 
@@ -563,8 +542,6 @@ Public Class ucSocketControl
                 End SyncLock
                 RaiseEvent DataArrival(Me)
             Catch ex As Exception
-                Dim e As System.Exception
-                e = ex
             End Try
             Thread.Sleep(25)
 
@@ -581,8 +558,6 @@ Public Class ucSocketControl
             myStream.Write(New Byte(0 To 1) {}, 0, 1)
             Return True
         Catch ex As Exception
-            Dim e As System.Exception
-            e = ex
         End Try
         Return False
 
@@ -628,19 +603,17 @@ Public Class ucSocketControl
     Private Function IsValidIP(ByVal strIP As String) As Boolean
 
         Dim i As Integer
-        Dim Result_ As Boolean
         Dim strOctet() As String
 
         strOctet = Split(strIP, ".")
         ' Only four dot-separated numeric parts pass. Host names are rejected.
         If strOctet.Length <> 4 Then Return False
-        Result_ = True
         For i = 0 To 3
             If Not CheckValue(strOctet(i)) Then Return False
             If Val(strOctet(i)) < 0 Then Return False
             If Val(strOctet(i)) > 255 Then Return False
         Next i
-        Return Result_
+        Return True
 
     End Function
 
