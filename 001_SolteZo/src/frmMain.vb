@@ -131,7 +131,7 @@ Public Class FrmMain
         End If
     End Sub
 
-    '显示toolstrip的 tag
+    ' show the toolstrip item's tag
     Private Sub StatusBarPanels_MouseEnter(sender As Object, e As EventArgs) Handles stStatus.MouseEnter,
        stListener.MouseEnter
 
@@ -823,9 +823,9 @@ errHandler:
         On Error GoTo errHandler
         Dim i As Integer
         Dim eol As Integer
-        Dim strotype As String, strSeed As String, strEncrypted As String, strPlain As String
+        Dim strSeed As String, strKeyData As String, strEncrypted As String, strPlain As String
         Dim strKey As String, strStatus As String, strComputer As String, strStatusDate As String
-        Dim loList As Long
+        Dim KeyAgeInSeconds As Long
         eol = InStr(strMsg, "<eob>")
         If eol > 0 Then strMsg = Strings.Left(strMsg, eol - 1)
         If Len(strMsg) > 15 Then
@@ -835,18 +835,18 @@ errHandler:
         End If
         eol = InStr(1, strEncrypted, " ", vbTextCompare)
         If eol > 0 Then
-            strotype = Trim(strEncrypted.Substring(0, eol))
-            strSeed = Trim(Mid(strEncrypted, eol))
+            strSeed = Trim(strEncrypted.Substring(0, eol))
+            strKeyData = Trim(Mid(strEncrypted, eol))
         Else
             Exit Sub
         End If
-        strPlain = DecryptLicense(strSeed, strotype)
+        strPlain = DecryptLicense(strKeyData, strSeed)
         Dim MyValues As String() = Split(strPlain, vbTab)
         strKey = MyValues(0)
         strStatus = StatusToString(MyValues(1))
         strComputer = MyValues(2)
         strStatusDate = MyValues(3)
-        loList = DateDiff(DateInterval.Second, CDate(strStatusDate), Now())
+        KeyAgeInSeconds = DateDiff(DateInterval.Second, CDate(strStatusDate), Now())
         '
         ' update the list view
         For i = 0 To lvKeys.Items.Count - 1
@@ -855,7 +855,7 @@ errHandler:
                 lvKeys.Items(i).SubItems(3).Text = strStatus
                 lvKeys.Items(i).SubItems(4).Text = strComputer
                 If strStatus = "In Use" Or strStatus = "Checked Out" Then
-                    lvKeys.Items(i).SubItems(5).Text = SecondsToTime(CInt(loList))
+                    lvKeys.Items(i).SubItems(5).Text = SecondsToTime(CInt(KeyAgeInSeconds))
                 Else
                     lvKeys.Items(i).SubItems(5).Text = ""
                 End If
@@ -1037,7 +1037,7 @@ errHandler:
     Private Sub TmrElapsedTimeUpdate_Tick(sender As Object, e As EventArgs) Handles tmrElapsedTimeUpdate.Tick
         If UpdateInhibit Then Exit Sub
         Dim i As Integer, j As Integer, strStatus As String, eval As String
-        Dim loList As Long
+        Dim KeyAgeInSeconds As Long
         For i = 1 To lvKeys.Items.Count
             eval = lvKeys.Items(i - 1).SubItems(1).Text
             strStatus = lvKeys.Items(i - 1).SubItems(3).Text
@@ -1047,8 +1047,8 @@ errHandler:
                 Next
                 If j <= UBound(pKeys) Then
                     If IsValidDate(pKeys(j).StatusDate) Then
-                        loList = DateDiff(DateInterval.Second, CDate(pKeys(j).StatusDate), Now())
-                        lvKeys.Items(i - 1).SubItems(5).Text = SecondsToTime(CInt(loList))
+                        KeyAgeInSeconds = DateDiff(DateInterval.Second, CDate(pKeys(j).StatusDate), Now())
+                        lvKeys.Items(i - 1).SubItems(5).Text = SecondsToTime(CInt(KeyAgeInSeconds))
                     Else
                         lvKeys.Items(i - 1).SubItems(5).Text = ""
                     End If

@@ -77,7 +77,7 @@ Module modMain
     ''' gives 12.5 with iPtr = 6. With no digits found it returns 0.
     ''' </summary>
     Public Function GetDblValue(iString As String, ByRef iPtr As Integer, Optional iDigitsOnly As Boolean = False) As Double
-        Dim [cStr] As String
+        Dim strChar As String
         Dim iStr As String
         Dim iValidStr As String
 
@@ -86,9 +86,9 @@ Module modMain
 
         iStr = ""
         Do While iPtr <= Len(iString)
-            [cStr] = Mid(iString, iPtr, 1)
-            If InStr(iValidStr, [cStr]) Then
-                iStr &= [cStr]
+            strChar = Mid(iString, iPtr, 1)
+            If InStr(iValidStr, strChar) Then
+                iStr &= strChar
             Else
                 If iStr <> "" Then Exit Do
             End If

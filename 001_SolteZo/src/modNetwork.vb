@@ -186,7 +186,7 @@ Module modNetwork
 
         Dim strHostName As String
         Dim strIPv4 As String
-        Dim ipdescription As String
+        Dim firstOctet As String
         strHostName = Dns.GetHostName
         strIPv4 = ""
 
@@ -196,14 +196,14 @@ Module modNetwork
         For Each ip In myIP.AddressList
             strIPv4 = ip.ToString()
             ' First dot-separated piece of the address text, e.g. 10 from 10.0.0.5.
-            ipdescription = StrSplitItem(strIPv4, ".", 0)
+            firstOctet = StrSplitItem(strIPv4, ".", 0)
 
             If (ip.AddressFamily = Sockets.AddressFamily.InterNetwork) Then
 
-                If ipdescription <> "169" And ipdescription <> "127" And ipdescription <> "192" Then
+                If firstOctet <> "169" And firstOctet <> "127" And firstOctet <> "192" Then
                     Return strIPv4
                 End If
-            ElseIf ipdescription = "169" Or ipdescription = "127" Or ipdescription = "192" Then
+            ElseIf firstOctet = "169" Or firstOctet = "127" Or firstOctet = "192" Then
                 Return ""
             End If
         Next

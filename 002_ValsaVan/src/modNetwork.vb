@@ -247,23 +247,23 @@ Module modNetwork
     Public Function GetMyIPAddress() As String
         ' Return my IP address
         Dim strHostName As String
-        Dim strHostEntry As IPHostEntry
-        Dim strIPDescription As String
-        Dim strIPValue As String
+        Dim myHostEntry As IPHostEntry
+        Dim strIPAddress As String
+        Dim strFirstOctet As String
         strHostName = Dns.GetHostName()
-        strHostEntry = Dns.GetHostEntry(strHostName)
-        For Each ipaddr As IPAddress In strHostEntry.AddressList
-            strIPDescription = ipaddr.ToString
-            strIPValue = StrSplitItem(strIPDescription, ".", 0)
+        myHostEntry = Dns.GetHostEntry(strHostName)
+        For Each ipaddr As IPAddress In myHostEntry.AddressList
+            strIPAddress = ipaddr.ToString
+            strFirstOctet = StrSplitItem(strIPAddress, ".", 0)
 
             If ipaddr.AddressFamily = AddressFamily.InterNetwork Then
-                If strIPValue <> "169" And strIPValue <> "127" And strIPValue <> "192" Then
-                    Return strIPDescription
+                If strFirstOctet <> "169" And strFirstOctet <> "127" And strFirstOctet <> "192" Then
+                    Return strIPAddress
                 End If
             Else
                 ' A non-IPv4 entry whose text starts with one of those values ends the search with
                 ' "".
-                If strIPValue = "169" Or strIPValue = "127" Or strIPValue = "192" Then Return ""
+                If strFirstOctet = "169" Or strFirstOctet = "127" Or strFirstOctet = "192" Then Return ""
             End If
         Next
         Return ""
@@ -314,10 +314,10 @@ L0:
         Dim iArray2() As String = Split(strIP2, ".")
         If iArray1.Length <> 4 Then Return False
         If iArray2.Length <> 4 Then Return False
-        For Dim1 As Integer = 0 To 3
-            If CheckValue(iArray1(Dim1)) = False Then Return False
-            If CheckValue(iArray2(Dim1)) = False Then Return False
-            If Val(iArray1(Dim1)) <> Val(iArray2(Dim1)) Then Return False
+        For iPart As Integer = 0 To 3
+            If CheckValue(iArray1(iPart)) = False Then Return False
+            If CheckValue(iArray2(iPart)) = False Then Return False
+            If Val(iArray1(iPart)) <> Val(iArray2(iPart)) Then Return False
         Next
         Return True
     End Function
@@ -328,10 +328,10 @@ L0:
     Public Function IsValidIP(ByVal strIP As String) As Boolean
         Dim iArray() As String = Split(strIP, ".")
         If UBound(iArray) <> 3 Then Return False
-        For Dim1 As Integer = 0 To 3
-            If CheckValue(iArray(Dim1)) = False Then Return False
-            If Val(iArray(Dim1)) < 0 Then Return False
-            If Val(iArray(Dim1)) > 255 Then Return False
+        For iPart As Integer = 0 To 3
+            If CheckValue(iArray(iPart)) = False Then Return False
+            If Val(iArray(iPart)) < 0 Then Return False
+            If Val(iArray(iPart)) > 255 Then Return False
         Next
         Return True
     End Function
@@ -344,8 +344,8 @@ L0:
         Dim strChar As String
         Dim iLen As Integer
         iLen = Len(iString)
-        For Dim1 As Integer = 1 To iLen
-            strChar = Mid(iString, Dim1, 1)
+        For iPos As Integer = 1 To iLen
+            strChar = Mid(iString, iPos, 1)
             If InStr("0123456789", strChar) = 0 Then Return False
         Next
         Return True
