@@ -546,7 +546,7 @@ errHandler:
     End Sub
 
     Private Sub RemoveSelectedLicenses()
-        Dim i As Integer, eval As String
+        Dim i As Integer, strStatus As String
         Dim strMsg As String
         Dim confirmMsg As String
         Dim selectedKeys As Integer = lvKeys.SelectedItems.Count
@@ -564,8 +564,8 @@ errHandler:
         UpdateInhibit = True
         For i = 0 To lvKeys.Items.Count - 1
             If lvKeys.Items(i).Selected Then
-                eval = lvKeys.Items(i).SubItems(3).Text
-                If eval = "Available" Then
+                strStatus = lvKeys.Items(i).SubItems(3).Text
+                If strStatus = "Available" Then
                     stMsg.Text = "Removing license " & lvKeys.Items(i).SubItems(1).Text
                     UpdateInhibit = True
                     KeySerial = lvKeys.Items(i).SubItems(1).Text
@@ -654,7 +654,7 @@ errHandler:
     End Function
 
     Private Sub LicenseLock()
-        Dim i As Integer, eval As String, strMsg As String
+        Dim i As Integer, strStatus As String, strMsg As String
         Dim confirmMsg As String
         Dim keySerial As String
         Dim licensesLocked As Integer = 0
@@ -668,8 +668,8 @@ errHandler:
         selLock = 0
         For i = 0 To lvKeys.Items.Count - 1
             If lvKeys.Items(i).Selected Then
-                eval = lvKeys.Items(i).SubItems(3).Text
-                If eval <> "In Use" And eval <> "Locked" Then
+                strStatus = lvKeys.Items(i).SubItems(3).Text
+                If strStatus <> "In Use" And strStatus <> "Locked" Then
                     selLock += 1
                 End If
             End If
@@ -721,7 +721,7 @@ errHandler:
     End Sub
 
     Private Sub LicenseReset()
-        Dim i As Integer, eval As String, strMsg As String
+        Dim i As Integer, strStatus As String, strMsg As String
         Dim confirmMsg As String
         Dim keySerial As String
         Dim licensesReset As Integer = 0
@@ -735,8 +735,8 @@ errHandler:
         selLock = 0
         For i = 0 To lvKeys.Items.Count - 1
             If lvKeys.Items(i).Selected Then
-                eval = lvKeys.Items(i).SubItems(3).Text
-                If eval <> "Available" Then
+                strStatus = lvKeys.Items(i).SubItems(3).Text
+                If strStatus <> "Available" Then
                     selLock += 1
                 End If
             End If
@@ -1036,14 +1036,14 @@ errHandler:
 
     Private Sub TmrElapsedTimeUpdate_Tick(sender As Object, e As EventArgs) Handles tmrElapsedTimeUpdate.Tick
         If UpdateInhibit Then Exit Sub
-        Dim i As Integer, j As Integer, strStatus As String, eval As String
+        Dim i As Integer, j As Integer, strStatus As String, keySerial As String
         Dim KeyAgeInSeconds As Long
         For i = 1 To lvKeys.Items.Count
-            eval = lvKeys.Items(i - 1).SubItems(1).Text
+            keySerial = lvKeys.Items(i - 1).SubItems(1).Text
             strStatus = lvKeys.Items(i - 1).SubItems(3).Text
             If strStatus = "In Use" Or strStatus = "Checked Out" Then
                 For j = 1 To UBound(pKeys)
-                    If pKeys(j).KeySerial.ToUpper = eval.ToUpper Then Exit For
+                    If pKeys(j).KeySerial.ToUpper = keySerial.ToUpper Then Exit For
                 Next
                 If j <= UBound(pKeys) Then
                     If IsValidDate(pKeys(j).StatusDate) Then
