@@ -73,8 +73,7 @@ Public Class FrmMain
             mySocketUDP.Listen(BroadcastIPAddress, ListenerPortNumber + 2, ListenerPortNumber + 1)
 
         Catch ex As Exception
-            Dim strEx As String = ex.ToString()
-            AddToLog("Error on startup!  " & vbNewLine & strEx)
+            AddToLog("Error on startup!  " & vbNewLine & ex.ToString())
         End Try
 
         Try
@@ -100,8 +99,7 @@ Public Class FrmMain
             lblHostName.Text = ListenerAdapterDescription & " : " & ListenerIPAddress & " : " & ListenerPortNumber
             UpdateStatusBar()
         Catch ex As Exception
-            Dim strEx As String = ex.ToString()
-            AddToLog("Error on startup!  " & vbNewLine & strEx)
+            AddToLog("Error on startup!  " & vbNewLine & ex.ToString())
         End Try
 
         UICommandFileWatcherEnable(True)
